@@ -5,7 +5,7 @@ Public Class SoapClientTests
 
     Private ReadOnly listener As New HttpListener
     Private ReadOnly port As Integer
-    Private ReadOnly service As String
+    Private ReadOnly local As String
     Private last As HttpListenerRequest
     Private lastBody As String
 
@@ -14,7 +14,7 @@ Public Class SoapClientTests
         probe.Start()
         port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        service = "http://127.0.0.1:" & port & "/svc"
+        local = "http://127.0.0.1:" & port
         ' Mono answers 400 to a proxy-form request unless the prefix takes every host.
         listener.Prefixes.Add("http://*:" & port & "/")
         listener.Start()
@@ -43,7 +43,7 @@ Public Class SoapClientTests
     <Fact>
     Public Sub SendPostsTheRequestInASoapEnvelope()
         Serve(Function(ctx) "<reply>" & vbLf & "  <ok>1</ok>" & vbLf & "</reply>")
-        Dim client As New SoapClient With {.URL = service}
+        Dim client As New SoapClient With {.URL = local & "/svc"}
 
         Assert.Equal("<reply><ok>1</ok></reply>", client.send("<req><a>1</a></req>", "urn:act"))
         Assert.Equal("POST", last.HttpMethod)
@@ -69,7 +69,7 @@ Public Class SoapClientTests
     <Fact>
     Public Sub SendGoesThroughTheDefaultProxy()
         Serve(Function(ctx) "<ok/>")
-        Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" & port)
+        Environment.SetEnvironmentVariable("http_proxy", local)
         Dim client As New SoapClient With {.URL = "http://soap.invalid/svc", .HasProxy = True}
 
         Assert.Equal("<ok />", client.send("<req/>", "urn:act"))
@@ -98,7 +98,7 @@ Public Class SoapClientTests
     <Fact>
     Public Sub SendSpeaksTheChosenHttpVersion()
         Serve(Function(ctx) "<ok/>")
-        Dim client As New SoapClient With {.URL = service, .HttpVer = "10"}
+        Dim client As New SoapClient With {.URL = local & "/svc", .HttpVer = "10"}
 
         client.send("<req/>", "urn:act")
         Assert.Equal(HttpVersion.Version10, last.ProtocolVersion)
@@ -110,7 +110,7 @@ Public Class SoapClientTests
                   ctx.Response.StatusCode = 500
                   Return ""
               End Function)
-        Dim client As New SoapClient With {.URL = service}
+        Dim client As New SoapClient With {.URL = local & "/svc"}
 
         Assert.Throws(Of XmlException)(Function() client.send("<req>", "urn:act"))
         Assert.Null(last)
@@ -126,7 +126,7 @@ Public Class SoapClientTests
               End Function)
         Dim client As New SoapClient
 
-        Assert.Equal("some text", client.readFileHTTP("http://127.0.0.1:" & port & "/file.txt"))
-        Assert.Equal("-1", client.readFileHTTP("http://127.0.0.1:" & port & "/missing.txt"))
+        Assert.Equal("some text", client.readFileHTTP(local & "/file.txt"))
+        Assert.Equal("-1", client.readFileHTTP(local & "/missing.txt"))
     End Sub
 End Class
