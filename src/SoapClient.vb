@@ -151,17 +151,17 @@ Public Class SoapClient
             End If
 
             If HasProxyAuth = True Then
-                ' The same user and password are registered for every scheme under the default
-                ' proxy's address, so whichever scheme the proxy asks for finds them. This needs
-                ' the system default proxy to have an address.
+                ' The same user and password are registered for every scheme under the address of
+                ' the proxy in use, so whichever scheme the proxy asks for finds them. This needs
+                ' that proxy to have an address.
                 Dim PC As CredentialCache = New CredentialCache()
                 'nella cache vado ad aggiungere le varie credenziali per url del sito di uscita
                 'ogni volta che faccio una richiesta http tramite webRequest, prima di tutto vado a vedere se esiste chiesta autenticazione associata ad un uri del proxy
-                PC.Add(New Uri(WebProxy.GetDefaultProxy.Address.AbsoluteUri), "BASIC", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                            '//credenziali basic presenti
-                PC.Add(New Uri(WebProxy.GetDefaultProxy.Address.AbsoluteUri), "Digest", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                          '//credenziali digest presenti
-                PC.Add(New Uri(WebProxy.GetDefaultProxy.Address.AbsoluteUri), "NTLM", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                            '//credenziali NTLM presenti
-                PC.Add(New Uri(WebProxy.GetDefaultProxy.Address.AbsoluteUri), "Kerberos", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                        '//credenziali Kerberos presenti
-                PC.Add(New Uri(WebProxy.GetDefaultProxy.Address.AbsoluteUri), "Negotiate", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                      '//credenziali Negotiate presenti
+                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "BASIC", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                   '//credenziali basic presenti
+                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "Digest", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                 '//credenziali digest presenti
+                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "NTLM", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                   '//credenziali NTLM presenti
+                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "Kerberos", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                               '//credenziali Kerberos presenti
+                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "Negotiate", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                             '//credenziali Negotiate presenti
                 webRequest.Proxy.Credentials = PC                                                                                                      '//credenziali proxy settate
                 PC = Nothing
             End If

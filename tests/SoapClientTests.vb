@@ -76,23 +76,33 @@ Public Class SoapClientTests
         Assert.Equal("http://soap.invalid/svc", last.RawUrl)
     End Sub
 
+    ' Hands the test each request that send makes for http://creds.invalid/.
+    Private Class Creator
+        Implements IWebRequestCreate
+        Public Shared Made As HttpWebRequest
+
+        Public Function Create(ByVal uri As Uri) As WebRequest Implements IWebRequestCreate.Create
+            Made = WebRequest.CreateDefault(uri)
+            Return Made
+        End Function
+    End Class
+
     <Fact>
     Public Sub SendGivesTheProxyItsCredentials()
-        Dim expected = "Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("user:secret"))
-        Serve(Function(ctx)
-                  If ctx.Request.Headers("Proxy-Authorization") = expected Then Return "<ok/>"
-                  ctx.Response.StatusCode = 407
-                  ctx.Response.AddHeader("Proxy-Authenticate", "Basic realm=""proxy""")
-                  Return ""
-              End Function)
-        ' Mono looks proxy credentials up by the request's URL, and send registers them under the
-        ' default proxy's address.
+        Serve(Function(ctx) "<ok/>")
+        WebRequest.RegisterPrefix("http://creds.invalid/", New Creator)
+        ' Mono looks proxy credentials up by the request's URL and sends no loopback URL through a
+        ' proxy, so the test reads them from the request, under the named proxy's address, which
+        ' is not the default proxy's.
         Environment.SetEnvironmentVariable("http_proxy", "http://soap.invalid")
-        Dim client As New SoapClient With {.URL = "http://soap.invalid/svc", .HasProxy = True,
+        Dim client As New SoapClient With {.URL = "http://creds.invalid/svc", .HasProxy = True,
             .useProxyAddress = True, .proxyAddress = "http://127.0.0.1", .proxyPort = port,
             .HasProxyAuth = True, .ProxyUID = "user", .ProxyPWD = "secret"}
 
         Assert.Equal("<ok />", client.send("<req/>", "urn:act"))
+        Dim credential = Creator.Made.Proxy.Credentials.GetCredential(New Uri(local & "/"), "Basic")
+        Assert.NotNull(credential)
+        Assert.Equal("user:secret", credential.UserName & ":" & credential.Password)
     End Sub
 
     <Fact>
