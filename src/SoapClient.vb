@@ -204,6 +204,8 @@ Public Class SoapClient
             ' Every failure reaches the caller, including error HTTP statuses that GetResponse
             ' raises.
             Throw ex
+        Finally
+            If Not webResponse Is Nothing Then webResponse.Close()
         End Try
     End Function
 
