@@ -133,7 +133,7 @@ Public Class SoapClient
         Dim reqStream As Stream
         Dim reqDoc As XmlDocument
 
-        Dim strReqURL As String
+        Dim strProxyURL As String
 
         webRequest.Headers.Add("SOAPAction", action)
         webRequest.ContentType = "text/xml; charset=""utf-8"""
@@ -142,8 +142,8 @@ Public Class SoapClient
         If HasProxy = True Then
             If bUseProxyAddress = True Then
                 Dim myWebProxy As WebProxy = New WebProxy()
-                strReqURL = strProxyAddress & ":" & strProxyPort
-                myWebProxy.Address = New Uri(strReqURL)
+                strProxyURL = strProxyAddress & ":" & strProxyPort
+                myWebProxy.Address = New Uri(strProxyURL)
                 webRequest.Proxy = myWebProxy
                 myWebProxy = Nothing
             Else
