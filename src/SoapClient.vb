@@ -157,11 +157,11 @@ Public Class SoapClient
                 Dim PC As CredentialCache = New CredentialCache()
                 'nella cache vado ad aggiungere le varie credenziali per url del sito di uscita
                 'ogni volta che faccio una richiesta http tramite webRequest, prima di tutto vado a vedere se esiste chiesta autenticazione associata ad un uri del proxy
-                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "BASIC", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                   '//credenziali basic presenti
-                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "Digest", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                 '//credenziali digest presenti
-                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "NTLM", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                   '//credenziali NTLM presenti
-                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "Kerberos", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                               '//credenziali Kerberos presenti
-                PC.Add(New Uri(CType(webRequest.Proxy, WebProxy).Address.AbsoluteUri), "Negotiate", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                             '//credenziali Negotiate presenti
+                PC.Add(CType(webRequest.Proxy, WebProxy).Address, "BASIC", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                   '//credenziali basic presenti
+                PC.Add(CType(webRequest.Proxy, WebProxy).Address, "Digest", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                 '//credenziali digest presenti
+                PC.Add(CType(webRequest.Proxy, WebProxy).Address, "NTLM", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                                   '//credenziali NTLM presenti
+                PC.Add(CType(webRequest.Proxy, WebProxy).Address, "Kerberos", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                               '//credenziali Kerberos presenti
+                PC.Add(CType(webRequest.Proxy, WebProxy).Address, "Negotiate", New NetworkCredential(ProxyUID, ProxyPWD))                                                                                             '//credenziali Negotiate presenti
                 webRequest.Proxy.Credentials = PC                                                                                                      '//credenziali proxy settate
                 PC = Nothing
             End If
